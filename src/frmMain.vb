@@ -104,22 +104,22 @@ Public Class frmMain
     ''' Shows the item list anew: one column for the status, then the list's columns.
     ''' </summary>
     Private Sub RefreshList()
+        ' Columns change while a run writes new ones; that must not move the selection
         mblnRefreshing = True
-        If mGrid.ColumnCount <> ItemList.ColCount + 1 Or mGrid.RowCount <> ItemList.ItemCount Then
-            mGrid.RowCount = 0
-            mGrid.Columns.Clear()
-            mGrid.Columns.Add("Status", "Status")
-            For lCol As Integer = 0 To ItemList.ColCount - 1
-                mGrid.Columns.Add("c" & lCol, ItemList.ColName(lCol))
-            Next
-            mGrid.RowCount = ItemList.ItemCount
-        Else
-            For lCol As Integer = 0 To ItemList.ColCount - 1
+        If mGrid.ColumnCount = 0 Then mGrid.Columns.Add("Status", "Status")
+        For lCol As Integer = 0 To ItemList.ColCount - 1
+            If lCol + 1 < mGrid.ColumnCount Then
                 mGrid.Columns(lCol + 1).HeaderText = ItemList.ColName(lCol)
-            Next
-        End If
-        mGrid.Invalidate()
+            Else
+                mGrid.Columns.Add("c" & lCol, ItemList.ColName(lCol))
+            End If
+        Next
+        Do While mGrid.ColumnCount > ItemList.ColCount + 1
+            mGrid.Columns.RemoveAt(mGrid.ColumnCount - 1)
+        Loop
         mblnRefreshing = False
+        If mGrid.RowCount <> ItemList.ItemCount Then mGrid.RowCount = ItemList.ItemCount
+        mGrid.Invalidate()
     End Sub
 
     Private Sub Grid_CellValueNeeded(ByVal sender As Object, ByVal e As DataGridViewCellValueEventArgs)

@@ -3,7 +3,7 @@
 cd "$(dirname "$0")/.."
 dotnet build tests/ExpSuite.Tests.vbproj || exit 1
 runner=$(find ~/.nuget/packages/xunit.runner.console -name xunit.console.exe -path '*net48/*' | head -1)
-mkdir -p tests/bin/run && cd tests/bin/run
+mkdir -p tests/bin/run && cd tests/bin/run && rm -f result.xml
 MONO_IOMAP=all xvfb-run -a mono "$runner" ../Debug/net48/ExpSuite.Tests.dll -parallel none -xml result.xml
 rc=$?
 python3 - <<'PY'

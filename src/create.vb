@@ -185,10 +185,10 @@ Module Create
                     GoTo CreateThis
                 End If
 
+CreateThis:
                 If CheckStimulationFile(szLeft) And CheckStimulationFile(szRight) Then blnUpdate = False 'do not overwrite
 
                 'need to be updated
-CreateThis:
                 If blnUpdate Then
                     ' szError is empty here, because any reference error has already jumped to
                     ' AApp.

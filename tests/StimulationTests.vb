@@ -35,6 +35,8 @@ Public Class StimulationTests
         Assert.True(STIM.CheckStimulationFile("Env0Fs0El1stim_PP115TI36666p12OT21Amp-41T#10#0_1"))
         Assert.Contains("FW_PlotStimulus", szOut)
         Assert.Equal(95, Forms.frmMain.pbStatus.Value)          ' the last of 20 items starts at 95 %
+        ' a file that exists is not made again
+        Assert.DoesNotContain("FW_NewStimulus", ConsoleOf(Sub() Forms.frmMain.CreateAllStimuli()))
     End Sub
 
     <Fact>

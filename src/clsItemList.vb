@@ -21,7 +21,6 @@ Public Class clsItemList
 
     Private mszColNames As New List(Of String)
     Private mlColFlags As New List(Of ItemListFlags)
-    Private mszColUnits As New List(Of String)
     Private mszColDefaults As New List(Of String)
     Private mRows As New List(Of List(Of String))
     Private mStatus As New List(Of Status)
@@ -36,7 +35,6 @@ Public Class clsItemList
     Public Sub Reset()
         mszColNames.Clear()
         mlColFlags.Clear()
-        mszColUnits.Clear()
         mszColDefaults.Clear()
         Clear()
     End Sub
@@ -55,7 +53,6 @@ Public Class clsItemList
     Public Sub AddCol(ByVal szName As String, ByVal lFlags As ItemListFlags, Optional ByVal szUnit As String = "", Optional ByVal varDefault As Object = Nothing)
         mszColNames.Add(szName)
         mlColFlags.Add(lFlags)
-        mszColUnits.Add(szUnit)
         mszColDefaults.Add(TStr(varDefault))
         For Each row As List(Of String) In mRows
             row.Add(TStr(varDefault))
@@ -71,12 +68,6 @@ Public Class clsItemList
     Public ReadOnly Property ColName(ByVal lCol As Integer) As String
         Get
             Return mszColNames(lCol)
-        End Get
-    End Property
-
-    Public ReadOnly Property ColUnit(ByVal lCol As Integer) As String
-        Get
-            Return mszColUnits(lCol)
         End Get
     End Property
 

@@ -10,7 +10,6 @@ Public Class frmMain
     Private mmnuResults As New ToolStripMenuItem("&Results")
     Private mlblStatus As New Label
     Private mlblOutput(1) As Label
-    Private mblnRefreshing As Boolean
 
     Public Sub New()
         Dim mnuJob As ToolStripMenuItem
@@ -19,17 +18,17 @@ Public Class frmMain
         Text = "ExpSuite"
         Size = New Size(900, 600)
 
-        mMenu.Items.Add("&Settings", Nothing, Sub() frmSettings.ShowDialog())
+        mMenu.Items.Add("&Settings", Nothing, Sub() frmSettings.ShowDialog(Me))
         mnuJob = New ToolStripMenuItem("&Items")
-        mnuJob.DropDownItems.Add("Create &Item List", Nothing, Sub() CreateItemList())
+        mnuJob.DropDownItems.Add("Create &Item List", Nothing, Sub() StartJob(AddressOf CreateItemList))
         mMenu.Items.Add(mnuJob)
         mnuJob = New ToolStripMenuItem("S&timulation")
-        mnuJob.DropDownItems.Add("Create &All Stimuli", Nothing, Sub() CreateAllStimuli())
-        mnuJob.DropDownItems.Add("Stimulate &Selected", Nothing, Sub() StimulateSelected())
-        mnuJob.DropDownItems.Add("Stimulate A&ll", Nothing, Sub() StimulateAll())
+        mnuJob.DropDownItems.Add("Create &All Stimuli", Nothing, Sub() StartJob(AddressOf CreateAllStimuli))
+        mnuJob.DropDownItems.Add("Stimulate &Selected", Nothing, Sub() StartJob(AddressOf StimulateSelected))
+        mnuJob.DropDownItems.Add("Stimulate A&ll", Nothing, Sub() StartJob(AddressOf StimulateAll))
         mMenu.Items.Add(mnuJob)
         mnuJob = New ToolStripMenuItem("&Experiment")
-        mnuJob.DropDownItems.Add("&Start Experiment", Nothing, Sub() StartExperiment())
+        mnuJob.DropDownItems.Add("&Start Experiment", Nothing, Sub() StartJob(AddressOf StartExperiment))
         mnuJob.DropDownItems.Add("&Cancel", Nothing, Sub() gblnCancel = True)
         mMenu.Items.Add(mnuJob)
         mnuJob = New ToolStripMenuItem("&Device")
@@ -45,7 +44,6 @@ Public Class frmMain
         mGrid.AllowUserToDeleteRows = False
         mGrid.SelectionMode = DataGridViewSelectionMode.FullRowSelect
         AddHandler mGrid.CellValueNeeded, AddressOf Grid_CellValueNeeded
-        AddHandler mGrid.SelectionChanged, AddressOf Grid_SelectionChanged
 
         pnlStatus.Dock = DockStyle.Bottom
         pnlStatus.Height = 24
@@ -93,10 +91,10 @@ Public Class frmMain
         mmnuResults.DropDownItems.Clear()
         For lIndex As Integer = 0 To UBound(szNames)
             Dim lEntry As Integer = lIndex
-            mmnuResults.DropDownItems.Add(szNames(lIndex), Nothing, Sub()
-                                                                        gblnCancel = False
-                                                                        Result.Execute(lEntry)
-                                                                    End Sub)
+            mmnuResults.DropDownItems.Add(szNames(lIndex), Nothing, Sub() StartJob(Sub()
+                                                                                     gblnCancel = False
+                                                                                     Result.Execute(lEntry)
+                                                                                 End Sub))
         Next
     End Sub
 
@@ -105,7 +103,6 @@ Public Class frmMain
     ''' </summary>
     Private Sub RefreshList()
         ' Columns change while a run writes new ones; that must not move the selection
-        mblnRefreshing = True
         If mGrid.ColumnCount = 0 Then mGrid.Columns.Add("Status", "Status")
         For lCol As Integer = 0 To ItemList.ColCount - 1
             If lCol + 1 < mGrid.ColumnCount Then
@@ -117,7 +114,6 @@ Public Class frmMain
         Do While mGrid.ColumnCount > ItemList.ColCount + 1
             mGrid.Columns.RemoveAt(mGrid.ColumnCount - 1)
         Loop
-        mblnRefreshing = False
         If mGrid.RowCount <> ItemList.ItemCount Then mGrid.RowCount = ItemList.ItemCount
         mGrid.Invalidate()
     End Sub
@@ -131,10 +127,13 @@ Public Class frmMain
         End If
     End Sub
 
-    Private Sub Grid_SelectionChanged(ByVal sender As Object, ByVal e As EventArgs)
+    ''' <summary>
+    ''' Starts a job of a menu once the menu has closed (a job run inside the click keeps the menu
+    ''' active), with the items the grid marks: the current row and the marked rows.
+    ''' </summary>
+    Private Sub StartJob(ByVal job As MethodInvoker)
         Dim lFirst As Integer = -1
         Dim lLast As Integer = -1
-        If mblnRefreshing Then Exit Sub
         For Each row As DataGridViewRow In mGrid.SelectedRows
             If lFirst < 0 Or row.Index < lFirst Then lFirst = row.Index
             If row.Index > lLast Then lLast = row.Index
@@ -142,6 +141,7 @@ Public Class frmMain
         ItemList.SelectedItemFirst = lFirst
         ItemList.SelectedItemLast = lLast
         If Not IsNothing(mGrid.CurrentCell) Then ItemList.ItemIndex = mGrid.CurrentCell.RowIndex
+        BeginInvoke(job)
     End Sub
 
     ''' <summary>

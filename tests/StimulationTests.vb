@@ -39,12 +39,30 @@ Public Class StimulationTests
         Assert.DoesNotContain("FW_NewStimulus", ConsoleOf(Sub() Forms.frmMain.CreateAllStimuli()))
     End Sub
 
+    ' Clicks an entry of the main window's menu; its job runs once the click is over.
+    Private Sub ClickMenu(ByVal szText As String)
+        Forms.frmMain.MainMenuStrip.Items.Cast(Of ToolStripMenuItem).SelectMany(Function(m) m.DropDownItems.Cast(Of ToolStripItem)).Single(Function(m) m.Text = szText).PerformClick()
+    End Sub
+
     <Fact>
-    Public Sub StimulateSelectedPlaysThePairsInTheItemsOrder()
+    Public Sub MenuJobsRunAfterTheClickAndStimulateTheItemTheGridMarks()
         StartWithList(0)
         Forms.frmMain.ConnectDevice()
-        FWintern.ItemList.ItemIndex = 3         ' ORDER 1, CHANNEL 1: reference first
-        Dim szPlayed = ConsoleOf(Sub() Forms.frmMain.StimulateSelected()).Split({vbLf}, StringSplitOptions.None).Where(Function(sz) sz.StartsWith("Device: playing")).ToArray()
+        Forms.frmMain.Show()
+        Dim grid As DataGridView = Forms.frmMain.Controls.OfType(Of DataGridView).Single()
+        grid.CurrentCell = grid(1, 3)           ' ORDER 1, CHANNEL 1: reference first
+        INISettings.glRepetition = 2
+        WithMsgBoxes(Sub()
+                         ClickMenu("Create &Item List")
+                         Assert.Equal(20, FWintern.ItemList.ItemCount)
+                         Application.DoEvents()
+                     End Sub)
+        Assert.Equal(40, FWintern.ItemList.ItemCount)
+        Dim szPlayed = ConsoleOf(Sub()
+                                     ClickMenu("Stimulate &Selected")
+                                     Application.DoEvents()
+                                 End Sub).Split({vbLf}, StringSplitOptions.None).Where(Function(sz) sz.StartsWith("Device: playing")).ToArray()
+        Forms.frmMain.Hide()
         Assert.Equal({"Device: playing L=Env0Fs0El1stim_PP115TI36666p12OT21Amp-41T#10#0_0 R=Env0Fs0El1stim_PP115TI36666p12OT21Amp-41T#10#0_1",
                       "Device: playing L=Env0Fs0El1stim_PP115TI36666p12OT21Amp-41T#10#0_0 R=Env100Fs0El1stim_PP115TI36666p12OT21Amp-41T#10#0_1"}, szPlayed)
     End Sub

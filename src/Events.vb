@@ -352,9 +352,10 @@ Module Events
                         sMsg = ""
                         ' Every CSV row is checked against THR and MCL of the selected electrodes.
                         ' glElectrodeL and glElectrodeR are used here as 1-based indexes into
-                        ' gfreqParL/gfreqParR, before the electrode checks further down, so they
-                        ' must already be at least 1. All violations are collected and shown
-                        ' together.
+                        ' gfreqParL/gfreqParR. Without a valid electrode on both sides the rows
+                        ' are not checked here, and the electrode checks further down report it.
+                        ' All violations are collected and shown together.
+                        If INISettings.glElectrodeL >= 1 And INISettings.glElectrodeR >= 1 And GetUbound(gfreqParL) >= INISettings.glElectrodeL - 1 And GetUbound(gfreqParR) >= INISettings.glElectrodeR - 1 Then
                         For i As Integer = 1 To UBound(arrAmp, 1)
                             If (INISettings.gfreqParL(INISettings.glElectrodeL - 1).sMCL < Val(arrAmp(i, lampLcol))) Then
                                 sMsg = sMsg & "Amplitude Left (=" & arrAmp(i, lampLcol) & ") must not exceed MCL (=" & TStr(INISettings.gfreqParL(INISettings.glElectrodeL - 1).sMCL) & ")." & vbCrLf
@@ -370,6 +371,7 @@ Module Events
                                 sMsg = sMsg & "Amplitude Right (=" & arrAmp(i, lAmpRcol) & ") must be at least at THR (=" & TStr(INISettings.gfreqParR(INISettings.glElectrodeR - 1).sTHR) & ")." & vbCrLf
                             End If
                         Next
+                        End If
 
                         If Len(sMsg) Then
                             GoTo lblError1
@@ -397,6 +399,7 @@ Module Events
 
                     If IsNothing(Config.gAmpL) Then sMsg = sMsg & "No Amplitude Left specified. In Case of using Constants/Amplitude File: define one default Amplitude for the case that parameter combination does not exist in Constants/Amplitude File." & vbCrLf
                     If IsNothing(Config.gAmpR) Then sMsg = sMsg & "No Amplitude Right specified. In Case of using Constants/Amplitude File: define one default Amplitude for the case that parameter combination does not exist in Constants/Amplitude File." & vbCrLf
+                    If Not IsNothing(Config.gAmpR) AndAlso GetUbound(Config.gAmpR) < GetUbound(Config.gAmpL) Then sMsg = sMsg & "Amplitude Right needs at least as many values as Amplitude Left." & vbCrLf
 
                     If INISettings.glElectrodeL < 1 Or INISettings.glElectrodeR < 1 Then sMsg = sMsg & "No Electrodes specified." & vbCrLf
                     If Len(sMsg) > 0 Then GoTo lblError1
@@ -482,8 +485,8 @@ Module Events
                                     For iOftindex = 0 To UBound(Config.gOffTime)
                                         For iOrderIndex = 0 To UBound(Config.gOrder)
                                             ' gAmpR is read with gAmpL's index, so it needs at
-                                            ' least as many values as gAmpL. The two lists are
-                                            ' paired by position, not crossed.
+                                            ' least as many values as gAmpL (checked above). The
+                                            ' two lists are paired by position, not crossed.
                                             For iA = 0 To UBound(Config.gAmpL)
                                                 ' The count is raised by two before the pair is
                                                 ' written, so both rows exist.
@@ -597,6 +600,7 @@ Module Events
 
                     If IsNothing(Config.gAmpL) Then sMsg = sMsg & "No Amplitude Left specified. In Case of using Constants/Amplitude File: define one default Amplitude for the case that parameter combination does not exist in Constants/Amplitude File." & vbCrLf
                     If IsNothing(Config.gAmpR) Then sMsg = sMsg & "No Amplitude Right specified. In Case of using Constants/Amplitude File: define one default Amplitude for the case that parameter combination does not exist in Constants/Amplitude File." & vbCrLf
+                    If Not IsNothing(Config.gAmpR) AndAlso GetUbound(Config.gAmpR) < GetUbound(Config.gAmpL) Then sMsg = sMsg & "Amplitude Right needs at least as many values as Amplitude Left." & vbCrLf
 
                     If (INISettings.glExpType = 2) AndAlso (GetUbound(Config.gChannel) = -1) Then sMsg = sMsg & "No Channel specified" & vbCrLf
                     If INISettings.glElectrodeL < 1 Or INISettings.glElectrodeR < 1 Then sMsg = sMsg & "No Electrodes specified" & vbCrLf
@@ -804,7 +808,7 @@ lblError1:
 
 
                         szMsg = CreateSilence(0, ppvalue, otime, "silence_00")
-                        szMsg = CreateSilence(1, ppvalue, otime, "silence_01")
+                        If Len(szMsg) = 0 Then szMsg = CreateSilence(1, ppvalue, otime, "silence_01")
 
                     End If
 
@@ -816,7 +820,7 @@ lblError1:
             ElseIf INISettings.glExpType = 0 Then
                 szMsg = CreateStimSequence(.ItemIndex, szLeft, szRight, szLeft0, szRight0, ilch, 0)
 
-            ElseIf INISettings.glExpType = 2 Then
+            ElseIf INISettings.glExpType = 2 And Len(szMsg) = 0 Then
                 szMsg = CreateStimSequence(.ItemIndex, szLeft0, szRight0, szLeft0, szRight0, ilch, 0)
 
             End If
@@ -2271,7 +2275,7 @@ lblCancel:
                                 ' disconnect.
                                 If Not gblnSilenceCreated Then
                                     szErr = CreateSilence(0, ppvalue, otime, "silence_00")
-                                    szErr = CreateSilence(1, ppvalue, otime, "silence_01")
+                                    If Len(szErr) = 0 Then szErr = CreateSilence(1, ppvalue, otime, "silence_01")
                                 End If
 
                                 If Len(szErr) Then

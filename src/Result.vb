@@ -245,7 +245,7 @@ ShowAdaptiveProcedure_Err:
                 ListItem = 0
 
                 If Index > 0 Then
-                    For i = 0 To UBound(List)
+                    For i = 0 To Index - 1
                         ' Items are grouped by trap interval, slope, off time, pulse period,
                         ' channel and trap number. The amplitudes are not part of the key; they
                         ' are collected per group for mean and std.
@@ -407,7 +407,7 @@ ShowMeanAmps_Err:
                     ListItem = 0
 
                     If Index > 0 Then
-                        For i = 0 To UBound(List)
+                        For i = 0 To Index - 1
                             ' Groups are keyed by pulse period, trap number, slope, off time, trap
                             ' interval and both amplitudes.
                             If List(i).sPP = Current.sPP And _
@@ -454,7 +454,7 @@ ShowMeanAmps_Err:
                     ListItem = 0
 
                     If Index > 0 Then
-                        For i = 0 To UBound(List)
+                        For i = 0 To Index - 1
 
                             If List(i).sPP = Current.sPP And _
                                     List(i).lTrapNr = Current.lTrapNr And _
@@ -664,7 +664,7 @@ ShowResults_Err:
                     ListItem = 0
 
                     If Index > 0 Then
-                        For i = 0 To UBound(List)
+                        For i = 0 To Index - 1
 
                             ' Groups are keyed by trap interval, slope, off time, left amplitude,
                             ' both ITDs and pulse period; CORRECT values are summed per group.

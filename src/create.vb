@@ -70,11 +70,15 @@ Module Create
         ' The break length is in time-base ticks: periods times the rounded period plus the
         ' offset. For example, 250 periods of 400 ticks plus an offset of 20 gives 100020.
         szCheck = MatlabStimulus("FW_AppendBreak", lNrTraps * sOld + lOffset)
-        If Len(szCheck) Then Return "CreateSilence" & szCheck 'error
 
         'and now we can write the buffer to file
-        szCheck = AssembleStimulus(gblnShowStimulus)
-        If Len(szCheck) Then Return "CreateSilence" & szCheck 'error
+        If Len(szCheck) = 0 Then szCheck = AssembleStimulus(gblnShowStimulus)
+        If Len(szCheck) Then
+            ' The open buffer is released and the output set back to idle.
+            CloseStimulus()
+            frmMain.SetOutputStatus(lCh, 0)
+            Return "CreateSilence" & szCheck 'error
+        End If
 
         If lCh = 0 Then
             ' The name is read back after assembling, so the caller gets the name held in the
@@ -299,7 +303,10 @@ AApp:
         Exit Function
 
 AApp:
-        ' Every error here is returned with the function name added in front.
+        ' Every error here is returned with the function name added in front, after the buffer
+        ' is released and the output set back to idle.
+        CloseStimulus()
+        frmMain.SetOutputStatus(lCh, 0)
         CreateStimulusEnvSin = "CreateStimulusEnvSin: " & szCheck
 
 

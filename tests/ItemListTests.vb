@@ -61,6 +61,7 @@ Public Class ItemListTests
     <Theory>
     <InlineData(0, "", "No Pulse Period specified")>
     <InlineData(1, "5", "Amplitude Left (=5) must not exceed MCL (=0).")>
+    <InlineData(1, "-41;-42", "Amplitude Right needs at least as many values as Amplitude Left.")>
     <InlineData(4, "600", "ITDenv (=600) must not exceed Offset Left / 2 (=500).")>
     <InlineData(-1, "INDEX;Pulse Period;Slope", "At least one expected column")>
     Public Sub RejectedInputLeavesTheListAsItWas(ByVal lVariable As Integer, ByVal szValue As String, ByVal szMessage As String)
@@ -76,6 +77,22 @@ Public Class ItemListTests
         Assert.Contains(szMessage, szMsgs.Last())
         Assert.Equal(20, FWintern.ItemList.ItemCount)
         Assert.Equal("100", FWintern.ItemList.Item(0, "ITD Env"))
+    End Sub
+
+    <Fact>
+    Public Sub Type1ChecksTheAmplitudeCountsAndWithAFileTheElectrodes()
+        IO.File.WriteAllLines("amps.csv", {"INDEX;Pulse Period;Slope;Off Time;Amp L;Amp R;Trap Nr;Trap Interval", "1;115;12;21;-30;-35;10;36666"})
+        StartProgram(1)
+        SetVariable(1, "-41;-42")
+        Assert.Contains("Amplitude Right needs at least as many values", WithMsgBoxes(Sub() Forms.frmMain.CreateItemList()).Last())
+        SetVariable(1, "-41")
+        SetConstant(2, IO.Path.GetFullPath("amps.csv"))
+        INISettings.glElectrodeL = 0
+        Try
+            Assert.Contains("No Electrodes specified", WithMsgBoxes(Sub() Forms.frmMain.CreateItemList()).Last())
+        Finally
+            INISettings.glElectrodeL = 1
+        End Try
     End Sub
 
     <Fact>

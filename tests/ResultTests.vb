@@ -17,6 +17,15 @@ Public Class ResultTests
         Return Enumerable.Range(0, table.ColCount).Select(Function(lCol) CStr(table.Item(lRow, lCol))).ToArray()
     End Function
 
+    ''' <summary>
+    ''' Sets the grouping cells of row lRow to 0, a group that comes after the others.
+    ''' </summary>
+    Private Sub ZeroCells(ByVal lRow As Integer, ByVal ParamArray szCols() As String)
+        For Each szCol As String In szCols
+            FWintern.ItemList.Item(lRow, szCol) = "0"
+        Next
+    End Sub
+
     Private Sub StartWithList(ByVal lType As Integer, ByVal lRepetition As Integer)
         StartProgram(lType)
         INISettings.glRepetition = lRepetition
@@ -35,6 +44,11 @@ Public Class ResultTests
         Assert.Equal(2, table.ItemCount)
         Assert.Equal({"1", "12", "21", "-41", "115", "0", "100", "4", "3", "75.0"}, Row(table, 0))
         Assert.Equal("100.0", table.Item(1, 9))
+        FWintern.ItemList.Item(8, "CORRECT") = "1"
+        ZeroCells(8, "TRAP INTERVAL", "SLOPE", "OFF TIME", "AMP L", "ITD FS", "ITD ENV", "PULSE PERIOD")
+        Execute(0, table)
+        Assert.Equal(3, table.ItemCount)
+        Assert.Equal("1", table.Item(2, 7))
     End Sub
 
     <Fact>
@@ -84,6 +98,11 @@ Public Class ResultTests
         Execute(1, table)
         Assert.Equal({"Index", "Mean", "Std", "# Valid", "# Total"}, Enumerable.Range(0, table.ColCount).Select(Function(lCol) table.ColName(lCol)).ToArray())
         Assert.Equal({"1", "345", "5", "2", "3"}, Row(table, 0))
+        FWintern.ItemList.Item(2, "DESCRIPTION") = ""
+        ZeroCells(2, "PULSE PERIOD", "SLOPE", "OFF TIME", "AMP L", "AMP R", "TRAP NR", "TRAP INTERVAL")
+        Execute(1, table)
+        Assert.Equal(2, table.ItemCount)
+        Assert.Equal({"360", "0", "1", "1"}, Row(table, 1).Skip(table.ColCount - 4).ToArray())
     End Sub
 
     <Fact>
@@ -95,6 +114,10 @@ Public Class ResultTests
         Execute(0, table)
         Assert.Equal(3, table.ItemCount)
         Assert.Equal({"1", "115", "12", "21", "-46", "-41", "0", "10", "36666", "1", "0"}, Row(table, 0))
+        ZeroCells(5, "TRAP INTERVAL", "SLOPE", "OFF TIME", "PULSE PERIOD", "CHANNEL", "TRAP NR")
+        Execute(0, table)
+        Assert.Equal(4, table.ItemCount)
+        Assert.Equal("-41", table.Item(3, 4))
     End Sub
 
 End Class

@@ -356,21 +356,21 @@ Module Events
                         ' are not checked here, and the electrode checks further down report it.
                         ' All violations are collected and shown together.
                         If INISettings.glElectrodeL >= 1 And INISettings.glElectrodeR >= 1 And GetUbound(gfreqParL) >= INISettings.glElectrodeL - 1 And GetUbound(gfreqParR) >= INISettings.glElectrodeR - 1 Then
-                        For i As Integer = 1 To UBound(arrAmp, 1)
-                            If (INISettings.gfreqParL(INISettings.glElectrodeL - 1).sMCL < Val(arrAmp(i, lampLcol))) Then
-                                sMsg = sMsg & "Amplitude Left (=" & arrAmp(i, lampLcol) & ") must not exceed MCL (=" & TStr(INISettings.gfreqParL(INISettings.glElectrodeL - 1).sMCL) & ")." & vbCrLf
-                            End If
-                            If (INISettings.gfreqParL(INISettings.glElectrodeL - 1).sTHR > Val(arrAmp(i, lampLcol))) Then
-                                sMsg = sMsg & "Amplitude Left (=" & arrAmp(i, lampLcol) & ") must be at least at THR (=" & TStr(INISettings.gfreqParL(INISettings.glElectrodeL - 1).sTHR) & ")." & vbCrLf
-                            End If
+                            For i As Integer = 1 To UBound(arrAmp, 1)
+                                If (INISettings.gfreqParL(INISettings.glElectrodeL - 1).sMCL < Val(arrAmp(i, lampLcol))) Then
+                                    sMsg = sMsg & "Amplitude Left (=" & arrAmp(i, lampLcol) & ") must not exceed MCL (=" & TStr(INISettings.gfreqParL(INISettings.glElectrodeL - 1).sMCL) & ")." & vbCrLf
+                                End If
+                                If (INISettings.gfreqParL(INISettings.glElectrodeL - 1).sTHR > Val(arrAmp(i, lampLcol))) Then
+                                    sMsg = sMsg & "Amplitude Left (=" & arrAmp(i, lampLcol) & ") must be at least at THR (=" & TStr(INISettings.gfreqParL(INISettings.glElectrodeL - 1).sTHR) & ")." & vbCrLf
+                                End If
 
-                            If (INISettings.gfreqParR(INISettings.glElectrodeR - 1).sMCL < Val(arrAmp(i, lAmpRcol))) Then
-                                sMsg = sMsg & "Amplitude Right (=" & arrAmp(i, lAmpRcol) & ") must not exceed MCL (=" & TStr(INISettings.gfreqParR(INISettings.glElectrodeR - 1).sMCL) & ")." & vbCrLf
-                            End If
-                            If (INISettings.gfreqParR(INISettings.glElectrodeR - 1).sTHR > Val(arrAmp(i, lAmpRcol))) Then
-                                sMsg = sMsg & "Amplitude Right (=" & arrAmp(i, lAmpRcol) & ") must be at least at THR (=" & TStr(INISettings.gfreqParR(INISettings.glElectrodeR - 1).sTHR) & ")." & vbCrLf
-                            End If
-                        Next
+                                If (INISettings.gfreqParR(INISettings.glElectrodeR - 1).sMCL < Val(arrAmp(i, lAmpRcol))) Then
+                                    sMsg = sMsg & "Amplitude Right (=" & arrAmp(i, lAmpRcol) & ") must not exceed MCL (=" & TStr(INISettings.gfreqParR(INISettings.glElectrodeR - 1).sMCL) & ")." & vbCrLf
+                                End If
+                                If (INISettings.gfreqParR(INISettings.glElectrodeR - 1).sTHR > Val(arrAmp(i, lAmpRcol))) Then
+                                    sMsg = sMsg & "Amplitude Right (=" & arrAmp(i, lAmpRcol) & ") must be at least at THR (=" & TStr(INISettings.gfreqParR(INISettings.glElectrodeR - 1).sTHR) & ")." & vbCrLf
+                                End If
+                            Next
                         End If
 
                         If Len(sMsg) Then

@@ -1,4 +1,3 @@
-Imports ExpSuite.Create
 Imports Microsoft.VisualBasic.Compatibility
 
 Module Create
@@ -42,7 +41,7 @@ Module Create
         sOld = sPulsePeriod
 
         'now we open the buffer
-        frmMain.SetOutputStatus(lCh, 1)
+        frmMain.SetOutputStatus(lCh, STIM.ISRSTATUS.isrCreating)
 
         ' This counts whole pulse periods in the stimulus length. For example, 1000 * 500 / 2000
         ' gives 250.
@@ -76,7 +75,7 @@ Module Create
         If Len(szCheck) Then
             ' The open buffer is released and the output set back to idle.
             CloseStimulus()
-            frmMain.SetOutputStatus(lCh, 0)
+            frmMain.SetOutputStatus(lCh, STIM.ISRSTATUS.isrIdle)
             Return "CreateSilence" & szCheck 'error
         End If
 
@@ -89,7 +88,7 @@ Module Create
         End If
 
         CloseStimulus()
-        frmMain.SetOutputStatus(lCh, 0)
+        frmMain.SetOutputStatus(lCh, STIM.ISRSTATUS.isrIdle)
 
         ' This flag is set only after the file has been written.
         gblnSilenceCreated = True 'mark as generated
@@ -164,13 +163,13 @@ Module Create
         ' Only a missing reference file is built, so an existing one is never overwritten.
         If Not CheckStimulationFile(szLeftref) Then
             szError = CreateStimulusEnvSin(glElectrodeL, 0, 0, 0, sPP, sSlope, sOffTime, sAmpL, szLeftref, sTrapInterval, lTrapnr)
-            If Len(szError) Then GoTo AApp 'error!
+            If Len(szError) Then GoTo lblError 'error!
         End If
 
         szRightref = CreateStimFileName(1, 0, 0, sPP, sSlope, sOffTime, sAmpR, sTrapInterval, lTrapnr, glElectrodeR)
         If Not CheckStimulationFile(szRightref) Then
             szError = CreateStimulusEnvSin(glElectrodeR, 1, 0, 0, sPP, sSlope, sOffTime, sAmpR, szRightref, sTrapInterval, lTrapnr)
-            If Len(szError) Then GoTo AApp 'error!
+            If Len(szError) Then GoTo lblError 'error!
         End If
 
         'first we fill in all that we have anyway already
@@ -182,29 +181,26 @@ Module Create
                     'here we are, create, then quit
                     szLeft = szLeftref 'point to reference (to reproduce the same timing)!!
                     szRight = CreateStimFileName(1, sFs, sEnv, sPP, sSlope, sOffTime, sAmpR, sTrapInterval, lTrapnr, glElectrodeR, lTrapIdx)
-                    GoTo CreateThis
                 ElseIf lCh = 0 Then
                     szRight = szRightref 'point to reference
                     szLeft = CreateStimFileName(0, sFs, sEnv, sPP, sSlope, sOffTime, sAmpL, sTrapInterval, lTrapnr, glElectrodeL, lTrapIdx)
-                    GoTo CreateThis
                 End If
 
-CreateThis:
                 If CheckStimulationFile(szLeft) And CheckStimulationFile(szRight) Then blnUpdate = False 'do not overwrite
 
                 'need to be updated
                 If blnUpdate Then
                     ' szError is empty here, because any reference error has already jumped to
-                    ' AApp.
-                    If Len(szError) Then GoTo AApp 'error
+                    ' lblError.
+                    If Len(szError) Then GoTo lblError 'error
                     If lCh = 0 Then
                         szError = CreateStimulusEnvSin(glElectrodeL, 0, sFs, sEnv, sPP, sSlope, sOffTime, sAmpL, szLeft, sTrapInterval, lTrapnr)
                     End If
-                    If Len(szError) Then GoTo AApp 'error
+                    If Len(szError) Then GoTo lblError 'error
                     If lCh = 1 Then
                         szError = CreateStimulusEnvSin(glElectrodeR, 1, sFs, sEnv, sPP, sSlope, sOffTime, sAmpR, szRight, sTrapInterval, lTrapnr)
                     End If
-                    If Len(szError) Then GoTo AApp 'error
+                    If Len(szError) Then GoTo lblError 'error
                 End If
             ' For PT, only the reference files are made, and szLeft and szRight are left as passed
             ' in.
@@ -214,7 +210,7 @@ CreateThis:
         CreateStimSequence = ""
         Exit Function
 
-AApp:
+lblError:
         CreateStimSequence = szError
 
     End Function
@@ -231,9 +227,9 @@ AApp:
                     gstLeft.szStimFile = szStimName
                     gstLeft.freqPar = gfreqParL
                     szCheck = NewStimulus(gstLeft) 'open buffer for this stimulus
-                    If Len(szCheck) Then GoTo AApp 'error!
+                    If Len(szCheck) Then GoTo lblError 'error!
 
-                    frmMain.SetOutputStatus(0, 1)
+                    frmMain.SetOutputStatus(STIM.CHANNEL.chLeft, STIM.ISRSTATUS.isrCreating)
 
                     'compile stimulus
                     .lElectrode = lEl
@@ -248,14 +244,14 @@ AApp:
                     ' The electrode threshold is passed for both threshold arguments. All times
                     ' are sent as rounded time-base ticks.
                     szCheck = MatlabStimulus("AppendItdEnvSin", .sAmp, .lRange, .lElectrode, .lPhDur, .lPulsePeriod, lOffset, Math.Round(sITDfs / gstLeft.sTimeBase), Math.Round(sITDenv / gstLeft.sTimeBase), gfreqParL(lEl - 1).sTHR, gfreqParL(lEl - 1).sTHR, lTrapNr, Math.Round(sTrapInterval / gstLeft.sTimeBase), sSlope, sOffTime)
-                    If Len(szCheck) Then GoTo AApp 'error!
+                    If Len(szCheck) Then GoTo lblError 'error!
 
                     'and now we can write the buffer to file
                     szCheck = AssembleStimulus(gblnShowStimulus)
-                    If Len(szCheck) Then GoTo AApp 'error
+                    If Len(szCheck) Then GoTo lblError 'error
 
 
-                    frmMain.SetOutputStatus(0, 0)
+                    frmMain.SetOutputStatus(STIM.CHANNEL.chLeft, STIM.ISRSTATUS.isrIdle)
 
                     ' The name is read back through ByRef, so the caller gets the name held in
                     ' gstLeft.
@@ -269,9 +265,9 @@ AApp:
                     gstRight.szStimFile = szStimName
                     gstRight.freqPar = gfreqParR
                     szCheck = NewStimulus(gstRight) 'open buffer for this stimulus
-                    If Len(szCheck) Then GoTo AApp 'error!
+                    If Len(szCheck) Then GoTo lblError 'error!
 
-                    frmMain.SetOutputStatus(1, 1)
+                    frmMain.SetOutputStatus(STIM.CHANNEL.chRight, STIM.ISRSTATUS.isrCreating)
 
                     'compile stimulus
                     .lElectrode = lEl
@@ -284,14 +280,14 @@ AApp:
 
                     szCheck = MatlabStimulus("AppendItdEnvSin", .sAmp, .lRange, .lElectrode, .lPhDur, .lPulsePeriod, lOffset, Math.Round(sITDfs / gstRight.sTimeBase), Math.Round(sITDenv / gstRight.sTimeBase), gfreqParR(lEl - 1).sTHR, gfreqParR(lEl - 1).sTHR, lTrapNr, Math.Round(sTrapInterval / gstRight.sTimeBase), sSlope, sOffTime)
 
-                    If Len(szCheck) Then GoTo AApp 'error!
+                    If Len(szCheck) Then GoTo lblError 'error!
 
                     'and now we can write the buffer to file
                     szCheck = AssembleStimulus(gblnShowStimulus)
-                    If Len(szCheck) Then GoTo AApp 'error
+                    If Len(szCheck) Then GoTo lblError 'error
 
 
-                    frmMain.SetOutputStatus(1, 0)
+                    frmMain.SetOutputStatus(STIM.CHANNEL.chRight, STIM.ISRSTATUS.isrIdle)
 
                     szStimName = gstRight.szStimFile
 
@@ -302,11 +298,11 @@ AApp:
         CreateStimulusEnvSin = ""
         Exit Function
 
-AApp:
+lblError:
         ' Every error here is returned with the function name added in front, after the buffer
         ' is released and the output set back to idle.
         CloseStimulus()
-        frmMain.SetOutputStatus(lCh, 0)
+        frmMain.SetOutputStatus(lCh, STIM.ISRSTATUS.isrIdle)
         CreateStimulusEnvSin = "CreateStimulusEnvSin: " & szCheck
 
 

@@ -96,7 +96,6 @@ Module Events
             ' These header texts must match the names searched in OnCreateItemList, and the first
             ' CSV column must be INDEX.
             .szDescription = "Required columns: Pulse Period|Slope|Off Time|Amp L|Amp R|Trap Nr|Trap Interval. Order is not important."
-            .szUnit = ""
             .szUnit = "*.csv"
             .Flags = VariableFlags.vfFileName
             .varDefault = ""
@@ -277,13 +276,13 @@ Module Events
 
         Dim Reader As CSVParser
         ' Column indices in the amplitude file
-        Dim iPPcol, iSlopecol As Double
-        Dim dlTrapIntCol As Double
-        Dim dlTrapNrCol As Double
-        Dim dlOfftcol As Double
-        Dim lampLcol, lAmpRcol As Integer
+        Dim iPPcol, iSlopecol As Integer
+        Dim iTrapIntcol As Integer
+        Dim iTrapNrcol As Integer
+        Dim iOfftcol As Integer
+        Dim iAmpLcol, iAmpRcol As Integer
         ' Amplitude array read from the file
-        Dim arrAmp(,) As [String]
+        Dim arrAmp(,) As String
         arrAmp = Nothing
         Reader = New CSVParser
 
@@ -325,26 +324,26 @@ Module Events
                                 iSlopecol = i
                             End If
                             If arrAmp(0, i) = "Off Time" Then
-                                dlOfftcol = i
+                                iOfftcol = i
                             End If
                             If arrAmp(0, i) = "Amp L" Then
-                                lampLcol = i
+                                iAmpLcol = i
                             End If
                             If arrAmp(0, i) = "Amp R" Then
-                                lAmpRcol = i
+                                iAmpRcol = i
                             End If
                             If arrAmp(0, i) = "Trap Nr" Then
-                                dlTrapNrCol = i
+                                iTrapNrcol = i
                             End If
                             If arrAmp(0, i) = "Trap Interval" Then
-                                dlTrapIntCol = i
+                                iTrapIntcol = i
                             End If
                         Next
                         ' A value of 0 means "not found", because every index starts at 0 and
                         ' column 0 is reserved for INDEX. A required column placed first is
                         ' therefore reported as missing. If a header appears twice, the later
                         ' column wins.
-                        If iPPcol = 0 Or iSlopecol = 0 Or dlOfftcol = 0 Or lampLcol = 0 Or lAmpRcol = 0 Or dlTrapNrCol = 0 Or dlTrapIntCol = 0 Then
+                        If iPPcol = 0 Or iSlopecol = 0 Or iOfftcol = 0 Or iAmpLcol = 0 Or iAmpRcol = 0 Or iTrapNrcol = 0 Or iTrapIntcol = 0 Then
                             sMsg = "At least one expected column in Constants/Amplitude File not included. (First column has to be INDEX.)"
                             GoTo lblError1
                         End If
@@ -357,18 +356,18 @@ Module Events
                         ' All violations are collected and shown together.
                         If INISettings.glElectrodeL >= 1 And INISettings.glElectrodeR >= 1 And GetUbound(gfreqParL) >= INISettings.glElectrodeL - 1 And GetUbound(gfreqParR) >= INISettings.glElectrodeR - 1 Then
                             For i As Integer = 1 To UBound(arrAmp, 1)
-                                If (INISettings.gfreqParL(INISettings.glElectrodeL - 1).sMCL < Val(arrAmp(i, lampLcol))) Then
-                                    sMsg = sMsg & "Amplitude Left (=" & arrAmp(i, lampLcol) & ") must not exceed MCL (=" & TStr(INISettings.gfreqParL(INISettings.glElectrodeL - 1).sMCL) & ")." & vbCrLf
+                                If (INISettings.gfreqParL(INISettings.glElectrodeL - 1).sMCL < Val(arrAmp(i, iAmpLcol))) Then
+                                    sMsg = sMsg & "Amplitude Left (=" & arrAmp(i, iAmpLcol) & ") must not exceed MCL (=" & TStr(INISettings.gfreqParL(INISettings.glElectrodeL - 1).sMCL) & ")." & vbCrLf
                                 End If
-                                If (INISettings.gfreqParL(INISettings.glElectrodeL - 1).sTHR > Val(arrAmp(i, lampLcol))) Then
-                                    sMsg = sMsg & "Amplitude Left (=" & arrAmp(i, lampLcol) & ") must be at least at THR (=" & TStr(INISettings.gfreqParL(INISettings.glElectrodeL - 1).sTHR) & ")." & vbCrLf
+                                If (INISettings.gfreqParL(INISettings.glElectrodeL - 1).sTHR > Val(arrAmp(i, iAmpLcol))) Then
+                                    sMsg = sMsg & "Amplitude Left (=" & arrAmp(i, iAmpLcol) & ") must be at least at THR (=" & TStr(INISettings.gfreqParL(INISettings.glElectrodeL - 1).sTHR) & ")." & vbCrLf
                                 End If
 
-                                If (INISettings.gfreqParR(INISettings.glElectrodeR - 1).sMCL < Val(arrAmp(i, lAmpRcol))) Then
-                                    sMsg = sMsg & "Amplitude Right (=" & arrAmp(i, lAmpRcol) & ") must not exceed MCL (=" & TStr(INISettings.gfreqParR(INISettings.glElectrodeR - 1).sMCL) & ")." & vbCrLf
+                                If (INISettings.gfreqParR(INISettings.glElectrodeR - 1).sMCL < Val(arrAmp(i, iAmpRcol))) Then
+                                    sMsg = sMsg & "Amplitude Right (=" & arrAmp(i, iAmpRcol) & ") must not exceed MCL (=" & TStr(INISettings.gfreqParR(INISettings.glElectrodeR - 1).sMCL) & ")." & vbCrLf
                                 End If
-                                If (INISettings.gfreqParR(INISettings.glElectrodeR - 1).sTHR > Val(arrAmp(i, lAmpRcol))) Then
-                                    sMsg = sMsg & "Amplitude Right (=" & arrAmp(i, lAmpRcol) & ") must be at least at THR (=" & TStr(INISettings.gfreqParR(INISettings.glElectrodeR - 1).sTHR) & ")." & vbCrLf
+                                If (INISettings.gfreqParR(INISettings.glElectrodeR - 1).sTHR > Val(arrAmp(i, iAmpRcol))) Then
+                                    sMsg = sMsg & "Amplitude Right (=" & arrAmp(i, iAmpRcol) & ") must be at least at THR (=" & TStr(INISettings.gfreqParR(INISettings.glElectrodeR - 1).sTHR) & ")." & vbCrLf
                                 End If
                             Next
                         End If
@@ -467,8 +466,8 @@ Module Events
                     .Clear()
 
 
-                    Dim itemindex, ii, ippindex, iNumberInter As Integer
-                    Dim i, l, iOrderIndex, iA, iSloperangeindex, iOftindex As Integer
+                    Dim itemindex, iITDfsindex, ippindex, iITDenvindex As Integer
+                    Dim iFound, l, iOrderIndex, iA, iSloperangeindex, iOftindex As Integer
 
                     itemindex = 0
                     sMsg = ""
@@ -480,8 +479,8 @@ Module Events
                     ' items.
                     For iSloperangeindex = 0 To UBound(Config.gslope)
                         For ippindex = 0 To UBound(Config.gPP)
-                            For ii = 0 To UBound(Config.gITDfs)
-                                For iNumberInter = 0 To UBound(Config.gITDenv)
+                            For iITDfsindex = 0 To UBound(Config.gITDfs)
+                                For iITDenvindex = 0 To UBound(Config.gITDenv)
                                     For iOftindex = 0 To UBound(Config.gOffTime)
                                         For iOrderIndex = 0 To UBound(Config.gOrder)
                                             ' gAmpR is read with gAmpL's index, so it needs at
@@ -496,20 +495,20 @@ Module Events
                                                 .Item(itemindex, "OFF TIME") = Config.gOffTime(iOftindex)
                                                 .Item(itemindex, "PULSE PERIOD") = Config.gPP(ippindex)
 
-                                                .Item(itemindex, "ITD FS") = Config.gITDfs(ii)
+                                                .Item(itemindex, "ITD FS") = Config.gITDfs(iITDfsindex)
 
                                                 ' An ITDenv of -1 or less makes the envelope ITD
                                                 ' follow the fine-structure ITD of the same item.
-                                                If (Config.gITDenv(iNumberInter)) > -1 Then
-                                                    .Item(itemindex, "ITD ENV") = Config.gITDenv(iNumberInter)
+                                                If (Config.gITDenv(iITDenvindex)) > -1 Then
+                                                    .Item(itemindex, "ITD ENV") = Config.gITDenv(iITDenvindex)
                                                 Else
-                                                    .Item(itemindex, "ITD ENV") = Config.gITDfs(ii)
+                                                    .Item(itemindex, "ITD ENV") = Config.gITDfs(iITDfsindex)
                                                 End If
 
                                                 .Item(itemindex, "ORDER") = Config.gOrder(iOrderIndex)
 
                                                 .Item(itemindex, "CHANNEL") = 0
-                                                i = 0
+                                                iFound = 0
 
                                                 If Len(Config.gszAmpFileName) Then
 
@@ -523,17 +522,17 @@ Module Events
                                                         ' Trap number and interval are compared as text
                                                         ' against TStr output, so the file must spell them
                                                         ' the same way. The first matching row wins.
-                                                        If ((arrAmp(l, iPPcol) = Config.gPP(ippindex)) And (arrAmp(l, iSlopecol) = Config.gslope(iSloperangeindex)) And (arrAmp(l, dlOfftcol) = Config.gOffTime(iOftindex)) And (arrAmp(l, dlTrapNrCol) = TStr(Config.glTrapNumber)) And (arrAmp(l, dlTrapIntCol) = TStr(Config.gsTrapInterval))) Then
-                                                            .Item(itemindex, "AMP L") = arrAmp(l, lampLcol)
-                                                            .Item(itemindex, "AMP R") = arrAmp(l, lAmpRcol)
-                                                            i = 1
+                                                        If ((arrAmp(l, iPPcol) = Config.gPP(ippindex)) And (arrAmp(l, iSlopecol) = Config.gslope(iSloperangeindex)) And (arrAmp(l, iOfftcol) = Config.gOffTime(iOftindex)) And (arrAmp(l, iTrapNrcol) = TStr(Config.glTrapNumber)) And (arrAmp(l, iTrapIntcol) = TStr(Config.gsTrapInterval))) Then
+                                                            .Item(itemindex, "AMP L") = arrAmp(l, iAmpLcol)
+                                                            .Item(itemindex, "AMP R") = arrAmp(l, iAmpRcol)
+                                                            iFound = 1
                                                             Exit For
                                                         End If
                                                     Next
 
                                                 End If
 
-                                                If (i <> 1) Then
+                                                If (iFound <> 1) Then
                                                     .Item(itemindex, "AMP L") = Config.gAmpL(iA)
                                                     .Item(itemindex, "AMP R") = Config.gAmpR(iA)
                                                     If Len(Config.gszAmpFileName) Then
@@ -554,12 +553,12 @@ Module Events
                                                 .Item(itemindex, "OFF TIME") = Config.gOffTime(iOftindex)
                                                 .Item(itemindex, "PULSE PERIOD") = Config.gPP(ippindex)
 
-                                                .Item(itemindex, "ITD FS") = Config.gITDfs(ii)
+                                                .Item(itemindex, "ITD FS") = Config.gITDfs(iITDfsindex)
 
-                                                If (Config.gITDenv(iNumberInter)) > -1 Then
-                                                    .Item(itemindex, "ITD ENV") = Config.gITDenv(iNumberInter)
+                                                If (Config.gITDenv(iITDenvindex)) > -1 Then
+                                                    .Item(itemindex, "ITD ENV") = Config.gITDenv(iITDenvindex)
                                                 Else
-                                                    .Item(itemindex, "ITD ENV") = Config.gITDfs(ii)
+                                                    .Item(itemindex, "ITD ENV") = Config.gITDfs(iITDfsindex)
                                                 End If
 
                                                 .Item(itemindex, "ORDER") = Config.gOrder(iOrderIndex)
@@ -579,8 +578,8 @@ Module Events
                                             Next iA
                                         Next iOrderIndex
                                     Next iOftindex
-                                Next iNumberInter
-                            Next ii
+                                Next iITDenvindex
+                            Next iITDfsindex
                         Next ippindex
                     Next iSloperangeindex
 
@@ -647,8 +646,8 @@ Module Events
                     .Clear()
 
 
-                    Dim itemindex, iNumberInter As Integer
-                    Dim i, l, iOrderIndex, iA, iSloperangeindex As Integer
+                    Dim itemindex, iOftindex As Integer
+                    Dim iFound, l, ippindex, iA, iSloperangeindex As Integer
 
                     itemindex = 0
                     sMsg = ""
@@ -657,32 +656,32 @@ Module Events
                     ' 2 adds one item per entry in gChannel, so one value of everything with
                     ' channels 0;1;2 gives 3 items.
                     For iSloperangeindex = 0 To UBound(Config.gslope)
-                        For iOrderIndex = 0 To UBound(Config.gPP)
+                        For ippindex = 0 To UBound(Config.gPP)
                             For iA = 0 To UBound(Config.gAmpL)
-                                For iNumberInter = 0 To UBound(Config.gOffTime)
+                                For iOftindex = 0 To UBound(Config.gOffTime)
                                     .ItemCount = itemindex + 1
 
                                     If INISettings.glExpType = 1 Then
                                         .ItemCount = itemindex + 1
                                         .Item(itemindex, "INDEX") = TStr(itemindex + 1)
                                         .Item(itemindex, "SLOPE") = Config.gslope(iSloperangeindex)
-                                        .Item(itemindex, "OFF TIME") = Config.gOffTime(iNumberInter)
+                                        .Item(itemindex, "OFF TIME") = Config.gOffTime(iOftindex)
 
-                                        .Item(itemindex, "PULSE PERIOD") = Config.gPP(iOrderIndex)
-                                        i = 0
+                                        .Item(itemindex, "PULSE PERIOD") = Config.gPP(ippindex)
+                                        iFound = 0
 
                                         If Len(Config.gszAmpFileName) Then
                                             ' search the row matching the item parameters
                                             For l = 1 To UBound(arrAmp, 1)
-                                                If ((arrAmp(l, iPPcol) = Config.gPP(iOrderIndex)) And (arrAmp(l, iSlopecol) = Config.gslope(iSloperangeindex)) And (arrAmp(l, dlOfftcol) = Config.gOffTime(iNumberInter)) And (arrAmp(l, dlTrapNrCol) = TStr(Config.glTrapNumber)) And (arrAmp(l, dlTrapIntCol) = TStr(Config.gsTrapInterval))) Then
-                                                    .Item(itemindex, "AMP L") = arrAmp(l, lampLcol)
-                                                    .Item(itemindex, "AMP R") = arrAmp(l, lAmpRcol)
-                                                    i = 1
+                                                If ((arrAmp(l, iPPcol) = Config.gPP(ippindex)) And (arrAmp(l, iSlopecol) = Config.gslope(iSloperangeindex)) And (arrAmp(l, iOfftcol) = Config.gOffTime(iOftindex)) And (arrAmp(l, iTrapNrcol) = TStr(Config.glTrapNumber)) And (arrAmp(l, iTrapIntcol) = TStr(Config.gsTrapInterval))) Then
+                                                    .Item(itemindex, "AMP L") = arrAmp(l, iAmpLcol)
+                                                    .Item(itemindex, "AMP R") = arrAmp(l, iAmpRcol)
+                                                    iFound = 1
                                                     Exit For
                                                 End If
                                             Next
                                         End If
-                                        If (i <> 1) Then
+                                        If (iFound <> 1) Then
                                             .Item(itemindex, "AMP L") = Config.gAmpL(iA)
                                             .Item(itemindex, "AMP R") = Config.gAmpR(iA)
                                             If Len(Config.gszAmpFileName) Then
@@ -705,9 +704,9 @@ Module Events
                                             .Item(itemindex, "CHANNEL") = Config.gChannel(iChannelIndex)
                                             .Item(itemindex, "INDEX") = TStr(itemindex + 1)
                                             .Item(itemindex, "SLOPE") = Config.gslope(iSloperangeindex)
-                                            .Item(itemindex, "OFF TIME") = Config.gOffTime(iNumberInter)
+                                            .Item(itemindex, "OFF TIME") = Config.gOffTime(iOftindex)
 
-                                            .Item(itemindex, "PULSE PERIOD") = Config.gPP(iOrderIndex)
+                                            .Item(itemindex, "PULSE PERIOD") = Config.gPP(ippindex)
                                             .Item(itemindex, "AMP L") = Config.gAmpL(iA)
                                             .Item(itemindex, "AMP R") = Config.gAmpR(iA)
                                             .Item(itemindex, "TRAP INTERVAL") = TStr(Config.gsTrapInterval)
@@ -720,9 +719,9 @@ Module Events
 
                                     End If
 
-                                Next iNumberInter
+                                Next iOftindex
                             Next iA
-                        Next iOrderIndex
+                        Next ippindex
 
                     Next iSloperangeindex
 

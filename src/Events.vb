@@ -765,7 +765,7 @@ lblError1:
         szLeft0 = ""
         szRight0 = ""
 
-        Dim ilch, iAmplud, iAmplur, offsetl, offsetr As Integer
+        Dim ilch As Integer
 
         Dim orderindex As Integer
         Dim iActiveOrder As Integer
@@ -776,11 +776,6 @@ lblError1:
 
 
         With ItemList
-
-            iAmplud = Val(.Item(.ItemIndex, "AMP L"))
-            iAmplur = Val(.Item(.ItemIndex, "AMP R"))
-            offsetl = INISettings.gfreqParL(0).sSPLOffset
-            offsetr = INISettings.gfreqParR(0).sSPLOffset
 
             WaitHP(StartTime, 0)
             Select Case INISettings.glExpType
@@ -833,13 +828,12 @@ lblError1:
                 ' + 36666 * 9 + 0) / 1000 = 345.66, stored as 346. WaitForReady gets twice this
                 ' value.
                 totaltd = Val(.Item(.ItemIndex, "TRAP INTERVAL")) - (Val(.Item(.ItemIndex, "OFF TIME"))) * 1000
-                lTO = (CSng(totaltd) + Val(.Item(.ItemIndex, "TRAP INTERVAL")) * (Val(.Item(.ItemIndex, "TRAP NR")) - 1) + INISettings.glOffsetL) / 1000
+                lTO = (totaltd + Val(.Item(.ItemIndex, "TRAP INTERVAL")) * (Val(.Item(.ItemIndex, "TRAP NR")) - 1) + INISettings.glOffsetL) / 1000
 
-                ' ilch is an Integer, so comparing it with False tests for 0. CHANNEL 0 replaces
-                ' the right side of the active pair with the reference; any other channel replaces
-                ' the left side. The active pair keeps only the other side from
-                ' CreateStimSequence.
-                If ilch = False Then
+                ' CHANNEL 0 replaces the right side of the active pair with the reference; any
+                ' other channel replaces the left side. The active pair keeps only the other side
+                ' from CreateStimSequence.
+                If ilch = 0 Then
                     szRight = szRight0
                 Else
                     szLeft = szLeft0
@@ -971,7 +965,7 @@ lblCancel:
         szRight = ""
         szErr = ""
 
-        Dim channum1, iAmplud, iAmplur, offsetl, offsetr As Integer
+        Dim channum1 As Integer
 
 
         With ItemList
@@ -984,11 +978,6 @@ lblCancel:
                 Case 0
                     For i As Integer = 0 To .ItemCount - 1
                         .ItemIndex = i
-                        iAmplud = Val(.Item(.ItemIndex, "AMP L"))
-                        iAmplur = Val(.Item(.ItemIndex, "AMP R"))
-
-                        offsetl = INISettings.gfreqParL(0).sSPLOffset
-                        offsetr = INISettings.gfreqParR(0).sSPLOffset
                         channum1 = Val(.Item(.ItemIndex, "CHANNEL"))
 
 

@@ -1066,13 +1066,13 @@ lblCancel:
         Dim arr1(), arr2(), arrCorrect(), arrITDcalc() As String
         arrCorrect = Nothing
         arr2 = Nothing
-        Dim calculationArrayUbound, calculationArrayTo As Integer
-        Dim valueRequest2 As Double
-        Dim valueRequest1 As Long
+        Dim lNrCorrect, calculationArrayTo As Integer
+        Dim sStepSize As Double
+        Dim lITDenv As Long
         Dim correct, iResp, moveSchieb, schieber, schieb2 As Integer
-        Dim iaa As Double
-        Dim mlturnaroundreached As Boolean
-        Dim iorderinEarly, totalinttime, lto, ilchorig As Integer
+        Dim sNrCorrect As Double
+        Dim blnTurnaround As Boolean
+        Dim iOrder, totalinttime, lto, ilchorig As Integer
         Dim currentAmpL, currentAmpR As Double
         Dim ppvalue As Double
         Dim offtValue, otime As Integer
@@ -1137,7 +1137,7 @@ lblCancel:
 
 
                         ' Preparing the trap interval:
-                        iorderinEarly = Val(.Item(.ItemIndex, "ORDER"))
+                        iOrder = Val(.Item(.ItemIndex, "ORDER"))
 
                         ' This is the on part of one trapezoid in µs: TRAP INTERVAL in µs minus
                         ' OFF TIME converted from ms. 36666 - 21 * 1000 = 15666. The timeout below
@@ -1171,7 +1171,7 @@ lblCancel:
                             lto = (totalinttime / 1000.0F + Val(.Item(.ItemIndex, "TRAP INTERVAL")) * (Val(.Item(.ItemIndex, "TRAP NR")) - 1) + INISettings.glOffsetL) / 1000
 
                             ' Load stimulation file (directly from HDisk to FiFo)
-                            If (iorderinEarly = 0) Then
+                            If (iOrder = 0) Then
                                 szErr = LoadStimulationFile(szLeft, szRight, 0, 0)
                             Else
                                 szErr = LoadStimulationFile(szLeft0, szRight0, 0, 0)
@@ -1292,7 +1292,7 @@ lblCancel:
                                         frmMain.SetOutputStatus(STIM.CHANNEL.chRight, STIM.ISRSTATUS.isrpreview)
 
                                         ' Load the second stimulus
-                                        If iorderinEarly = 1 Then
+                                        If iOrder = 1 Then
                                             szErr = LoadStimulationFile(szLeft, szRight, 0, 0)
                                         Else
                                             szErr = LoadStimulationFile(szLeft0, szRight0, 0, 0)
@@ -1401,7 +1401,7 @@ lblCancel:
                                                     If iResp = correct Then
 
                                                         ' Store correctness as numeric value to ease statistics
-                                                        .Item(.ItemIndex, "CORRECT") = CStr(1)
+                                                        .Item(.ItemIndex, "CORRECT") = "1"
 
                                                         ' Visual feedback for correct answer
                                                         frmExp.ShowNextScreen("Richtig", Color.DarkGreen)
@@ -1409,7 +1409,7 @@ lblCancel:
                                                     Else
 
                                                         ' Store correctness as numeric value to ease statistics
-                                                        .Item(.ItemIndex, "CORRECT") = CStr(0)
+                                                        .Item(.ItemIndex, "CORRECT") = "0"
                                                         ' Visual feedback for wrong answer
                                                         frmExp.ShowNextScreen("Nicht Richtig", Color.Red)
 
@@ -1451,7 +1451,7 @@ lblCancel:
                         ' gives order 0 or 1 with equal chance, because Rnd returns values in [0,
                         ' 1).
                         Randomize()
-                        mlturnaroundreached = False
+                        blnTurnaround = False
                         arrITDcalc = Nothing
                         ' A fresh item gets all its result columns cleared, so values from an
                         ' earlier run cannot feed the step-size or turnaround logic.
@@ -1470,7 +1470,7 @@ lblCancel:
                         ' gsITDenvStart and # to 1. The other branch therefore always sees at
                         ' least one answer in arr2.
                         If Len(.Item(.ItemIndex, "ALL ITDs")) = 0 Or Len(.Item(.ItemIndex, "CORRECT")) = 0 Then
-                            valueRequest1 = Config.gsITDenvStart
+                            lITDenv = Config.gsITDenvStart
                             .Item(.ItemIndex, "ALL ITDs") = TStr(Int(Config.gsITDenvStart))
                             .Item(.ItemIndex, "CORRECT") = ""
                             .Item(.ItemIndex, "#") = "1"
@@ -1504,7 +1504,7 @@ lblCancel:
                             End If
 
 
-                            valueRequest2 = Config.gsStepSizeBegin
+                            sStepSize = Config.gsStepSizeBegin
                             ' Decrease the step size with each turnaround
 
                             If Len(.Item(.ItemIndex, "ITD FOR CALC")) > 0 Then
@@ -1514,27 +1514,27 @@ lblCancel:
                                 ' gsStepSizeEnd. For example, a begin of 80, a factor of 0.5 and
                                 ' two turnarounds give 80 * 0.25 = 20. After four turnarounds 80 *
                                 ' 0.0625 = 5, which is raised to an end value of 10.
-                                valueRequest2 = Config.gsStepSizeBegin * (Config.gsStepSizeFactor ^ (UBound(arrITDcalc, 1) + 1))
-                                If (valueRequest2 < Config.gsStepSizeEnd) Then
-                                    valueRequest2 = Config.gsStepSizeEnd
+                                sStepSize = Config.gsStepSizeBegin * (Config.gsStepSizeFactor ^ (UBound(arrITDcalc, 1) + 1))
+                                If (sStepSize < Config.gsStepSizeEnd) Then
+                                    sStepSize = Config.gsStepSizeEnd
                                 End If
                             End If
 
-                            Console.WriteLine("Stepsize: " & Math.Round(valueRequest2, 1))
+                            Console.WriteLine("Stepsize: " & Math.Round(sStepSize, 1))
                             ' Last answer wrong: increase ITD
                             If arr2(UBound(arr2, 1)) = 0 Then
                                 ' A single wrong answer always raises the ITD by the current step,
                                 ' whatever came before it.
-                                valueRequest1 = Int(arr1(UBound(arr1, 1)) + valueRequest2)
+                                lITDenv = Int(arr1(UBound(arr1, 1)) + sStepSize)
                             Else
 
-                                calculationArrayUbound = 0
+                                lNrCorrect = 0
 
                                 arrCorrect = Split(.Item(.ItemIndex, "CORRECT"), " ")
                                 ' Count the consecutive correct answers at the end
                                 For calculationArrayTo = (-1 * UBound(arrCorrect, 1)) To LBound(arrCorrect, 1)
                                     If (arrCorrect(-calculationArrayTo) = 1) Then
-                                        calculationArrayUbound = calculationArrayUbound + 1
+                                        lNrCorrect = lNrCorrect + 1
                                     Else
                                         Exit For
                                     End If
@@ -1546,30 +1546,30 @@ lblCancel:
                                 ' otherwise the previous ITD is repeated. With glNrdownMethod = 2,
                                 ' runs of 2 and 4 step down and a run of 3 keeps the ITD. The last
                                 ' answer is known to be correct here, so the run is at least 1.
-                                moveSchieb = calculationArrayUbound Mod Config.glNrdownMethod
+                                moveSchieb = lNrCorrect Mod Config.glNrdownMethod
                                 If moveSchieb = 0 Then
 
-                                    valueRequest1 = Val(arr1(UBound(arr1, 1))) - valueRequest2
+                                    lITDenv = Val(arr1(UBound(arr1, 1))) - sStepSize
 
                                 Else
-                                    valueRequest1 = Val(arr1(UBound(arr1, 1)))
+                                    lITDenv = Val(arr1(UBound(arr1, 1)))
                                 End If
 
                             End If
                             ' Negative ITDs are clamped to zero. Values above gsMaxITD are not
                             ' clamped; they end the item with an error.
-                            If valueRequest1 < 0 Then
+                            If lITDenv < 0 Then
 
-                                valueRequest1 = 0
+                                lITDenv = 0
 
                             End If
-                            If valueRequest1 > Config.gsMaxITD Then
+                            If lITDenv > Config.gsMaxITD Then
 
                                 ' The out-of-range ITD is not appended to ALL ITDs. Continue Do
                                 ' jumps straight to the NextItem test, so this trial is never
                                 ' played.
                                 .ItemStatus(.ItemIndex, "") = clsItemList.Status.FinishedError
-                                .Item(.ItemIndex, "DESCRIPTION") = "ITD out of range: " & TStr(CDbl(valueRequest1))
+                                .Item(.ItemIndex, "DESCRIPTION") = "ITD out of range: " & TStr(lITDenv)
                                 .Item(.ItemIndex, "THR") = ""
                                 ' Wait for response - otherwise the program will terminate
                                 frmExp.ShowNextScreen("Nächster Ton...", Color.Black)
@@ -1581,7 +1581,7 @@ lblCancel:
                                 Continue Do
 
                             End If
-                            .Item(.ItemIndex, "ALL ITDs") = .Item(.ItemIndex, "ALL ITDs") & " " & TStr(Int(valueRequest1))
+                            .Item(.ItemIndex, "ALL ITDs") = .Item(.ItemIndex, "ALL ITDs") & " " & TStr(lITDenv)
                             ' # counts the ITDs including the new one. arr1 still holds only the
                             ' earlier values, so an upper bound of 2 (three ITDs) gives 4.
                             .Item(.ItemIndex, "#") = TStr(UBound(arr1, 1) + 2)
@@ -1589,24 +1589,24 @@ lblCancel:
                         End If
 
                         ' Determine item order (0 = first stimulus is active, 1 = second stimulus is active)
-                        iorderinEarly = Int(2 * Rnd())
+                        iOrder = Int(2 * Rnd())
 
                         frmExp.ShowStimScreen(256, 0)
 
                         WaitHP(StartTime, 0)
 
                         ' Set status text
-                        If iorderinEarly = 0 Then
+                        If iOrder = 0 Then
                             szErr = " ( - / x )"
                         Else
                             szErr = " ( x / - )"
                         End If
                         ' Update progress indicator
-                        frmMain.SetStatus("Channel/ITD: " & VB6.Format(iorderinEarly, "#0") & "/" & VB6.Format(valueRequest1, "#0") & szErr)
+                        frmMain.SetStatus("Channel/ITD: " & VB6.Format(iOrder, "#0") & "/" & VB6.Format(lITDenv, "#0") & szErr)
 
                         ' Create and buffer stimulus
 
-                        szErr = CreateStimSequence(.ItemIndex, szLeft, szRight, szLeft0, szRight0, iorderinEarly, valueRequest1)
+                        szErr = CreateStimSequence(.ItemIndex, szLeft, szRight, szLeft0, szRight0, iOrder, lITDenv)
 
                         ' CreateStimSequence receives the random order and the current ITD.
                         ' Whatever the order, the first page below always plays szLeft0/szRight0
@@ -1845,9 +1845,9 @@ lblCancel:
 
 
                                                     ' The answer is correct when it names the other
-                                                    ' interval than iorderinEarly. Order 0 expects
+                                                    ' interval than iOrder. Order 0 expects
                                                     ' response 1, and order 1 expects response 0.
-                                                    If ((iorderinEarly = 0) And (iResp = 1)) Or ((iorderinEarly = 1) And (iResp = 0)) Then
+                                                    If ((iOrder = 0) And (iResp = 1)) Or ((iOrder = 1) And (iResp = 0)) Then
 
                                                         ' Store correctness
                                                         If Len(.Item(.ItemIndex, "CORRECT")) = 0 Then
@@ -1858,7 +1858,7 @@ lblCancel:
                                                         ' Visual feedback for correct answer
                                                         frmExp.ShowNextScreen("Richtig!", Color.DarkGreen)
                                                         frmExp.ShowHighlightedItem(iResp, Color.DarkGreen)
-                                                        iaa = 0
+                                                        sNrCorrect = 0
 
                                                         arrCorrect = Nothing
 
@@ -1870,7 +1870,7 @@ lblCancel:
                                                             ' longer holds the response; it is set to -1 again
                                                             ' before the next wait.
                                                             If (arrCorrect(-1 * iResp) = 1) Then
-                                                                iaa = iaa + 1
+                                                                sNrCorrect = sNrCorrect + 1
                                                             Else
                                                                 Exit For
                                                             End If
@@ -1880,7 +1880,7 @@ lblCancel:
                                                         ' group of glNrdownMethod correct answers. That is
                                                         ' the same condition that lowers the ITD for the
                                                         ' next trial.
-                                                        schieber = iaa Mod Config.glNrdownMethod
+                                                        schieber = sNrCorrect Mod Config.glNrdownMethod
 
                                                         If schieber = 0 Then
 
@@ -1893,14 +1893,14 @@ lblCancel:
                                                             ' At least glNrdownMethod + 1 answers are needed, so
                                                             ' the first group of an item never counts.
                                                             If (UBound(arrCorrect, 1) >= Config.glNrdownMethod) AndAlso arrCorrect(UBound(arrCorrect, 1) - Config.glNrdownMethod) = 0 Then
-                                                                mlturnaroundreached = True
+                                                                blnTurnaround = True
 
                                                                 Console.WriteLine("TURNAROUND")
 
                                                                 If Len(.Item(.ItemIndex, "ITD FOR CALC")) = 0 Then
-                                                                    .Item(.ItemIndex, "ITD FOR CALC") = TStr(Int(valueRequest1))
+                                                                    .Item(.ItemIndex, "ITD FOR CALC") = TStr(lITDenv)
                                                                 Else
-                                                                    .Item(.ItemIndex, "ITD FOR CALC") = .Item(.ItemIndex, "ITD FOR CALC") & " " & TStr(Int(valueRequest1))
+                                                                    .Item(.ItemIndex, "ITD FOR CALC") = .Item(.ItemIndex, "ITD FOR CALC") & " " & TStr(lITDenv)
                                                                 End If
 
                                                                 ' evaluate turnarounds
@@ -1942,7 +1942,7 @@ lblCancel:
                                                             .Item(.ItemIndex, "CORRECT") = .Item(.ItemIndex, "CORRECT") & " " & "0"
                                                         End If
                                                         frmExp.ShowNextScreen("Nicht Richtig!", Color.Red)
-                                                        frmExp.ShowHighlightedItem(iorderinEarly, Color.Blue)
+                                                        frmExp.ShowHighlightedItem(iOrder, Color.Blue)
 
 
                                                         arrCorrect = Nothing
@@ -1969,12 +1969,12 @@ lblCancel:
                                                                     If (schieb2 >= Config.glNrdownMethod) Then
 
 
-                                                                        mlturnaroundreached = True
+                                                                        blnTurnaround = True
 
                                                                         If Len(.Item(.ItemIndex, "ITD FOR CALC")) = 0 Then
-                                                                            .Item(.ItemIndex, "ITD FOR CALC") = TStr(Int(valueRequest1))
+                                                                            .Item(.ItemIndex, "ITD FOR CALC") = TStr(lITDenv)
                                                                         Else
-                                                                            .Item(.ItemIndex, "ITD FOR CALC") = .Item(.ItemIndex, "ITD FOR CALC") & " " & TStr(Int(valueRequest1))
+                                                                            .Item(.ItemIndex, "ITD FOR CALC") = .Item(.ItemIndex, "ITD FOR CALC") & " " & TStr(lITDenv)
                                                                         End If
 
                                                                         ' evaluate turnarounds
@@ -1999,7 +1999,7 @@ lblCancel:
                                                     End If
 
 
-                                                    If mlturnaroundreached Then
+                                                    If blnTurnaround Then
 
 
                                                         ' The threshold is computed once the number of
@@ -2011,8 +2011,6 @@ lblCancel:
                                                         If UBound(arrITDcalc, 1) + 1 >= Config.gsMaxNrta Then
 
 
-                                                            Dim innerclass() As Double
-                                                            ReDim innerclass(UBound(arrITDcalc, 1))
                                                             Dim thr1 As Double ' Mean of the threshold
                                                             Dim std1 As Double
                                                             thr1 = 0

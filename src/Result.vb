@@ -174,18 +174,18 @@ ResponseDistribution_Err:
 
         End With
 
-        GoTo EXitSub
+        GoTo ExitSub
 
 ERR_:
         If Len(strInfo) Then
             MsgBox(strInfo, MsgBoxStyle.Critical, "Show Adaptive Procedure")
-            GoTo EXitSub
+            GoTo ExitSub
         End If
 
 CANCEL_:
         MsgBox("Show adaptive procedure canceled", MsgBoxStyle.Exclamation, "Show adaptive procedure")
 
-EXitSub:
+ExitSub:
 
         '<EhFooter>
         Exit Sub
@@ -402,7 +402,7 @@ ShowMeanAmps_Err:
                 ' high". Every other item still creates or joins its group but only raises
                 ' lNrTotal.
                 If IsNumeric(.item(ItemCounter, "THR")) And .item(ItemCounter, "DESCRIPTION") <> "Std very high" Then
-                    Current.lTHR = Val(.item(ItemCounter, "THR"))
+                    Current.sTHR = Val(.item(ItemCounter, "THR"))
 
                     ListItem = 0
 
@@ -434,7 +434,7 @@ ShowMeanAmps_Err:
                             .sAmpR = Current.sAmpR
                             ReDim .sList(0)
                             .lNr = 1
-                            .sList(0) = Current.lTHR
+                            .sList(0) = Current.sTHR
                             Index = Index + 1
                         End With
                     Else
@@ -446,7 +446,7 @@ ShowMeanAmps_Err:
                             ' ReDim Preserve then allocates it, and lNr = 0 puts the first
                             ' threshold at index 0.
                             ReDim Preserve .sList(.lNr)
-                            .sList(.lNr) = Current.lTHR
+                            .sList(.lNr) = Current.sTHR
                             .lNr = .lNr + 1
                         End With
                     End If
@@ -531,9 +531,6 @@ ShowMeanAmps_Err:
         End If
 
         With frm.ResultList
-            ItemCounter = CInt(Head.sSlope + Head.lTrapNr + Head.sOffTime + _
-                             Head.sPP + Head.sAmpL + Head.sAmpR + Head.sTrapInterval)
-
             .AddCol("Index", clsItemList.ItemListFlags.ifString)
 
             ItemCounter = 1
@@ -580,7 +577,7 @@ ShowMeanAmps_Err:
 
                 ' A group made only of rejected items has lNr = 0 and no sList, so its mean and
                 ' std cells stay empty.
-                If TStr(List(ItemCounter).lNr) = 0 Then
+                If List(ItemCounter).lNr = 0 Then
                     .item(ItemCounter, j) = Nothing : j = j + 1
                     .item(ItemCounter, j) = Nothing : j = j + 1
                 Else
@@ -846,7 +843,7 @@ BubbleSortArray_Err:
         Public sListAmpR() As Double
         Public sListAmpL() As Double
         Public lChannel As Integer
-        Public lTHR As Double
+        Public sTHR As Double
     End Structure
 
 End Module

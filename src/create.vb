@@ -178,7 +178,6 @@ Module Create
 
                 blnUpdate = True
                 If lCh = 1 Then
-                    'here we are, create, then quit
                     szLeft = szLeftref 'point to reference (to reproduce the same timing)!!
                     szRight = CreateStimFileName(1, sFs, sEnv, sPP, sSlope, sOffTime, sAmpR, sTrapInterval, lTrapnr, glElectrodeR, lTrapIdx)
                 ElseIf lCh = 0 Then
